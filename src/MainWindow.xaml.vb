@@ -4,6 +4,56 @@ Imports System.Text
 Imports System.Threading
 
 ''' <summary>
+''' Main window: hands the user's input on to the UDP channel and the system helpers
+''' </summary>
+Partial Class MainWindow
+    Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        If IsAlreadyRunning() Then
+            GetApplication().Shutdown()
+            Return
+        End If
+        UpgradeSettingsIfNeeded()
+        StartWithWindowsBox.IsChecked = SettingsAccessor.GetSettings().StartWithWindows
+        ManageStartupShortcut(ResourceLocator.bf(-1690286911))
+        EncodingBox.ItemsSource = [Enum].GetValues(GetType(EncodingKind))
+        EncodingBox.SelectedItem = EncodingKind.Auto
+        ' The event comes on the receive thread, so the list is changed through the dispatcher.
+        AddHandler UdpChannel.MessageReceived, Sub(data) Dispatcher.InvokeAsync(Sub() MessagesList.Items.Add(data))
+    End Sub
+
+    Private Sub ConnectButton_Click(sender As Object, e As RoutedEventArgs) Handles ConnectButton.Click
+        ' An empty box gives 0; local port 0 lets the system pick a free port.
+        UdpChannel.LocalPort = CInt(Val(LocalPortBox.Text))
+        UdpChannel.RemotePort = CInt(Val(RemotePortBox.Text))
+        UdpChannel.TextEncoding = CType(EncodingBox.SelectedItem, EncodingKind)
+        UdpChannel.GenerateToken()
+        UdpChannel.StartListening()
+    End Sub
+
+    Private Sub SendButton_Click(sender As Object, e As RoutedEventArgs) Handles SendButton.Click
+        UdpChannel.SendMessage(RemoteHostBox.Text, MessageTextBox.Text)
+    End Sub
+
+    Private Sub DisconnectButton_Click(sender As Object, e As RoutedEventArgs) Handles DisconnectButton.Click
+        UdpChannel.Disconnect()
+    End Sub
+
+    Private Sub MainWindow_Closing(sender As Object, e As EventArgs) Handles Me.Closing
+        UdpChannel.StopListening()
+    End Sub
+
+    Private Sub StartWithWindowsBox_Click(sender As Object, e As RoutedEventArgs) Handles StartWithWindowsBox.Click
+        SettingsAccessor.GetSettings().StartWithWindows = StartWithWindowsBox.IsChecked.Value
+        SettingsAccessor.GetSettings().Save()
+        ManageStartupShortcut(ResourceLocator.bf(-1690286911))
+    End Sub
+
+    Private Sub AlwaysOnTopBox_Click(sender As Object, e As RoutedEventArgs) Handles AlwaysOnTopBox.Click
+        SetAlwaysOnTop(New WindowInteropHelper(Me).Handle.ToInt64(), AlwaysOnTopBox.IsChecked.Value)
+    End Sub
+End Class
+
+''' <summary>
 ''' UDP networking
 ''' </summary>
 Module UdpNetwork
@@ -277,4 +327,16 @@ Module UdpNetwork
         Public Delegate Sub StatusHandler(data As String)
         Public Delegate Sub MessageHandler(data As String)
     End Class
+
+    ''' <summary>
+    ''' Text encoding of the messages; Auto detects it for each received datagram
+    ''' </summary>
+    Friend Enum EncodingKind
+        Auto
+        ASCII
+        UTF7
+        UTF8
+        UTF32
+        Unicode
+    End Enum
 End Module

@@ -133,6 +133,13 @@ Module SystemHelpers
         Return New WindowsPrincipal(WindowsIdentity.GetCurrent()).IsInRole(WindowsBuiltInRole.Administrator)
     End Function
 
+    ''' <summary>
+    ''' Keeps the message and, while enabled, writes it to the application log as an error
+    ''' </summary>
     Friend Sub LogError(message As String)
+        LastMessage = message
+        If IsEnabled Then
+            GetLog().WriteEntry(message, TraceEventType.Error)
+        End If
     End Sub
 End Module
