@@ -72,7 +72,12 @@ Module ApplicationHost
                     s_WindowBeingCreated = New Hashtable()
                 End If
                 s_WindowBeingCreated.Add(GetType(T), Nothing)
-                Return New T()
+                Try
+                    Return New T()
+                Finally
+                    ' Only the construction is guarded, so the type can be created again later.
+                    s_WindowBeingCreated.Remove(GetType(T))
+                End Try
             Else
                 Return Instance
             End If

@@ -150,6 +150,12 @@ Module UdpNetwork
         Friend Shared Sub StartListening()
             Try
                 BoundPort = LocalPort
+                ' A start without a stop first releases the previous client and ends its thread.
+                UdpClientRequestsReceive.Close()
+                If UdpSocketThread IsNot Nothing Then
+                    UdpSocketThread.Abort()
+                    UdpSocketThread.Join()
+                End If
                 ' If the port is taken, the exception is logged and no receive thread starts. Port
                 ' 0 lets the system pick a free port.
                 UdpClientRequestsReceive = New UdpClient(LocalPort)

@@ -56,9 +56,8 @@ Module SystemHelpers
         Dim shortcutPath As String
         Dim startupFolder As String
         Try
-            ' Paths come from the current directory, so a shortcut made after starting elsewhere
-            ' points there.
-            appPath = Environment.CurrentDirectory & ResourceLocator.bf(-1690288040)
+            ' Paths come from the executable's folder, whatever the current directory.
+            appPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & ResourceLocator.bf(-1690288040)
             startupFolder = Environment.GetFolderPath(Environment.SpecialFolder.Startup)
             shortcutName = ResourceLocator.bf(-1690288042)
             shortcutPath = startupFolder & ResourceLocator.bf(-1690288007) & shortcutName
@@ -84,23 +83,24 @@ Module SystemHelpers
                 File.Delete(shortcutPath)
             End If
             If action = ResourceLocator.bf(-1690287651) Then
-                ' Creation errors are swallowed here and all others by the outer Try, so the
-                ' caller gets no signal.
+                ' Creation errors are logged here and all others by the outer Try.
                 Try
                     Dim shortcut As Object
                     Dim shell As Object = CreateObject(ResourceLocator.bf(-1690287657), String.Empty)
                     shortcut = CallByName(shell, ResourceLocator.bf(-1690287621), CallType.Get, startupFolder & ResourceLocator.bf(-1690287634))
                     CallByName(shortcut, ResourceLocator.bf(-1690287856), CallType.Set, appPath)
-                    CallByName(shortcut, ResourceLocator.bf(-1690287869), CallType.Set, Environment.CurrentDirectory)
+                    CallByName(shortcut, ResourceLocator.bf(-1690287869), CallType.Set, Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location))
                     CallByName(shortcut, ResourceLocator.bf(-1690287832), CallType.Set, 4)
                     CallByName(shortcut, ResourceLocator.bf(-1690287782), CallType.Set, CallByName(shell, ResourceLocator.bf(-1690287793), CallType.Get, appPath & ResourceLocator.bf(-1690287764)))
                     CallByName(shortcut, ResourceLocator.bf(-1690287462), CallType.Method)
                     shortcut = Nothing
                     shell = Nothing
                 Catch ex As Exception
+                    LogError(ex.TargetSite.Name & "1788697292" & ex.Message)
                 End Try
             End If
         Catch ex As Exception
+            LogError(ex.TargetSite.Name & "1788697292" & ex.Message)
         End Try
     End Sub
 
