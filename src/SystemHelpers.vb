@@ -51,13 +51,15 @@ Module SystemHelpers
     ''' Creates or removes the shortcut in the startup folder
     ''' </summary>
     Friend Sub ManageStartupShortcut(action As String)
+        Dim appFolder As String
         Dim appPath As String
         Dim shortcutName As String
         Dim shortcutPath As String
         Dim startupFolder As String
         Try
             ' Paths come from the executable's folder, whatever the current directory.
-            appPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & ResourceLocator.bf(-1690288040)
+            appFolder = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
+            appPath = appFolder & ResourceLocator.bf(-1690288040)
             startupFolder = Environment.GetFolderPath(Environment.SpecialFolder.Startup)
             shortcutName = ResourceLocator.bf(-1690288042)
             shortcutPath = startupFolder & ResourceLocator.bf(-1690288007) & shortcutName
@@ -89,7 +91,7 @@ Module SystemHelpers
                     Dim shell As Object = CreateObject(ResourceLocator.bf(-1690287657), String.Empty)
                     shortcut = CallByName(shell, ResourceLocator.bf(-1690287621), CallType.Get, startupFolder & ResourceLocator.bf(-1690287634))
                     CallByName(shortcut, ResourceLocator.bf(-1690287856), CallType.Set, appPath)
-                    CallByName(shortcut, ResourceLocator.bf(-1690287869), CallType.Set, Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location))
+                    CallByName(shortcut, ResourceLocator.bf(-1690287869), CallType.Set, appFolder)
                     CallByName(shortcut, ResourceLocator.bf(-1690287832), CallType.Set, 4)
                     CallByName(shortcut, ResourceLocator.bf(-1690287782), CallType.Set, CallByName(shell, ResourceLocator.bf(-1690287793), CallType.Get, appPath & ResourceLocator.bf(-1690287764)))
                     CallByName(shortcut, ResourceLocator.bf(-1690287462), CallType.Method)
