@@ -173,21 +173,17 @@ Module UdpNetwork
             Dim receivedData As Byte()
             Dim EncodingDetected As EncodingKind
             Dim Strings As String
-            Dim ClientEndPoint As IPEndPoint = Nothing
             While True
                 ' Every exception is swallowed so one bad datagram does not stop listening; the
                 ' loop ends only through the marker below or Abort.
                 Try
                     ' receive data from client by udp protocol
                     Dim RemoteIpEndPoint As IPEndPoint = New IPEndPoint(IPAddress.Any, 0)
-                    ClientEndPoint = RemoteIpEndPoint
-                    Dim receivedData2 = UdpClientRequestsReceive.Receive(ClientEndPoint)
-                    receivedData = receivedData2
+                    receivedData = UdpClientRequestsReceive.Receive(RemoteIpEndPoint)
                     ' Detection runs per datagram, so two messages from the same peer can be
                     ' decoded with different encodings.
                     If TextEncoding = EncodingKind.Auto Then
-                        Dim DetectEnc = DectectGoodEncoding(receivedData)
-                        EncodingDetected = DetectEnc
+                        EncodingDetected = DectectGoodEncoding(receivedData)
                     Else : EncodingDetected = TextEncoding
                     End If
                     ' Stays empty if the kind matches no case, and the empty text is still raised
