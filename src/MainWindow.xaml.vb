@@ -159,7 +159,7 @@ Module UdpNetwork
                 ' If the port is taken, the exception is logged and no receive thread starts. Port
                 ' 0 lets the system pick a free port.
                 UdpClientRequestsReceive = New UdpClient(LocalPort)
-                UdpSocketThread = New Thread(New ThreadStart(AddressOf UdpReceiveHandlerRecevie))
+                UdpSocketThread = New Thread(New ThreadStart(AddressOf UdpReceiveHandlerReceive))
                 UdpSocketThread.Start()
             Catch exc As Exception
                 LogError(exc.TargetSite.Name & "1788697292" & exc.Message)
@@ -169,7 +169,7 @@ Module UdpNetwork
         ''' <summary>
         ''' UDP Receive loop
         ''' </summary>
-        Private Shared Sub UdpReceiveHandlerRecevie()
+        Private Shared Sub UdpReceiveHandlerReceive()
             Dim receivedData As Byte()
             Dim EncodingDetected As EncodingKind
             Dim Strings As String
@@ -183,7 +183,7 @@ Module UdpNetwork
                     ' Detection runs per datagram, so two messages from the same peer can be
                     ' decoded with different encodings.
                     If TextEncoding = EncodingKind.Auto Then
-                        EncodingDetected = DectectGoodEncoding(receivedData)
+                        EncodingDetected = DetectGoodEncoding(receivedData)
                     Else : EncodingDetected = TextEncoding
                     End If
                     ' Stays empty if the kind matches no case, and the empty text is still raised
@@ -274,7 +274,7 @@ Module UdpNetwork
         ''' </summary>
         ''' <param name="data"></param>
         ''' <returns></returns>
-        Private Shared Function DectectGoodEncoding(data As Byte()) As EncodingKind
+        Private Shared Function DetectGoodEncoding(data As Byte()) As EncodingKind
             ' None of these decodings throws on invalid bytes; invalid sequences become
             ' replacement characters, which are not letters or digits.
             Dim StringsA = Encoding.ASCII.GetString(data) ' A
@@ -283,26 +283,26 @@ Module UdpNetwork
             Dim StringsUTF32 = Encoding.UTF32.GetString(data) ' 32
             Dim StringsUnicode = Encoding.Unicode.GetString(data) ' 16
 
-            Dim ListOfErrorLevels As New List(Of Integer)
-            ListOfErrorLevels.Add(CountOfDecodedStrings(StringsA))
-            ListOfErrorLevels.Add(CountOfDecodedStrings(StringsUTF7))
-            ListOfErrorLevels.Add(CountOfDecodedStrings(StringsUTF8))
-            ListOfErrorLevels.Add(CountOfDecodedStrings(StringsUTF32))
-            ListOfErrorLevels.Add(CountOfDecodedStrings(StringsUnicode))
+            Dim ListOfSymbolCounts As New List(Of Integer)
+            ListOfSymbolCounts.Add(CountOfAlphanumericSymbols(StringsA))
+            ListOfSymbolCounts.Add(CountOfAlphanumericSymbols(StringsUTF7))
+            ListOfSymbolCounts.Add(CountOfAlphanumericSymbols(StringsUTF8))
+            ListOfSymbolCounts.Add(CountOfAlphanumericSymbols(StringsUTF32))
+            ListOfSymbolCounts.Add(CountOfAlphanumericSymbols(StringsUnicode))
 
             ' The winner is the decoding with the most letters and digits; ties go to the first in
             ' the order ASCII, UTF-7, UTF-8, UTF-32, UTF-16. For the bytes of "Hi", ASCII, UTF-7
             ' and UTF-8 each count 2, so ASCII wins.
-            Dim Max As Integer = ListOfErrorLevels.Max
+            Dim Max As Integer = ListOfSymbolCounts.Max
 
             ' An empty datagram counts 0 everywhere and so returns ASCII.
-            If CountOfDecodedStrings(StringsA) = Max Then
+            If CountOfAlphanumericSymbols(StringsA) = Max Then
                 Return EncodingKind.ASCII
-            ElseIf CountOfDecodedStrings(StringsUTF7) = Max Then
+            ElseIf CountOfAlphanumericSymbols(StringsUTF7) = Max Then
                 Return EncodingKind.UTF7
-            ElseIf CountOfDecodedStrings(StringsUTF8) = Max Then
+            ElseIf CountOfAlphanumericSymbols(StringsUTF8) = Max Then
                 Return EncodingKind.UTF8
-            ElseIf CountOfDecodedStrings(StringsUTF32) = Max Then
+            ElseIf CountOfAlphanumericSymbols(StringsUTF32) = Max Then
                 Return EncodingKind.UTF32
             Else
                 Return EncodingKind.Unicode
@@ -314,7 +314,7 @@ Module UdpNetwork
         ''' </summary>
         ''' <param name="Strings"></param>
         ''' <returns></returns>
-        Private Shared Function CountOfDecodedStrings(Strings As String) As Integer
+        Private Shared Function CountOfAlphanumericSymbols(Strings As String) As Integer
             Dim CountOfSymb As Integer = 0
             ' Empty text gives 0; only letters and digits count, so "a b!" gives 2.
             If Strings.Length > 0 Then
